@@ -15,6 +15,30 @@ Partial Public Class fmMainBak
         AddHandler Load, AddressOf fmMain_Load
     End Sub
 
+    Private Sub fmMain_Load(ByVal sender As Object, ByVal e As System.EventArgs)
+        On Error GoTo L1
+        If App.PrevInstance Then
+            MsgBox(App.Title & "已在執行中", MsgBoxStyle.Exclamation, App.Title)
+            End
+        End If
+        Me.Text = App.Title & " " & App.Version & " " & App.UpdateDate
+        AddHandler _Job.Notify, AddressOf NotifyEventHandler
+        _Handle = New Threading.Thread(AddressOf _Job.DoJob)
+        _Handle.IsBackground = True
+        _Handle.Start()
+        mFilePath = getIni("FilePath")
+        mLogPath = getIni("LogPath")
+        Directory.CreateDirectory(mFilePath)
+        Directory.CreateDirectory(mLogPath)
+L0:
+        On Error Resume Next
+        Exit Sub
+L1:
+        ErrorSave("fmMain_Load", "")
+        Resume L0
+        Resume Next
+    End Sub
+
     Private Sub cmdExit_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdExit.Click
         End
     End Sub
@@ -254,6 +278,8 @@ L1:
         For Each sFile As String In Directory.GetFiles(mFilePath)
             If oFTP.PutFile(sFile, GetFileName(sFile), "") Then
                 WriteLog(GetFileName(sFile) & "上傳成功!")
+                ' A file of the same name moved there earlier the same day is replaced.
+                File.Delete(AddBackslash(mLogPath, "\") & GetFileName(sFile))
                 File.Move(sFile, AddBackslash(mLogPath, "\") & GetFileName(sFile))
             Else
                 WriteLog(GetFileName(sFile) & "上傳失敗!")
