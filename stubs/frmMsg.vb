@@ -5,12 +5,13 @@ Public Class frmMsg
 
     Protected Sub New(ByVal psMessage As String, ByVal psTitle As String)
         Text = psTitle
+        ClientSize = New Size(300, 80)
         Controls.Add(New Label() With {.Text = psMessage, .Dock = DockStyle.Fill, .TextAlign = ContentAlignment.MiddleCenter})
     End Sub
 
     ' The form closes itself after piSeconds.
     Public Shared Sub ShowMsg(ByVal psMessage As String, ByVal piSeconds As Integer, ByVal pbModal As Boolean)
-        Dim oForm As New frmMsg(psMessage, "")
+        Dim oForm As New frmMsg(psMessage, Application.ProductName)
         Dim oTimer As New Timer() With {.Interval = piSeconds * 1000, .Enabled = True}
         AddHandler oTimer.Tick, Sub()
                                     oTimer.Dispose()

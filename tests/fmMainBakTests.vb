@@ -113,6 +113,7 @@ Public Class fmMainBakTests
         Start()
         Assert.Equal(App.Title & " " & App.Version & " " & App.UpdateDate, mForm.Text)
         Assert.True(Directory.Exists(msDir & "/Upload") AndAlso Directory.Exists(msDir & "/Uploaded"))
+        Assert.True(Listening(miPort))
         Pump(Function() File.Exists(msLog))
         Assert.Equal("程式運作中...", File.ReadAllText(msLog).Trim().Substring(20))
     End Sub
