@@ -106,11 +106,14 @@ L1:
             SendFile()
         End If
         ' The comparison above is by minute. Without this wait, each one-second tick inside the
-        ' send minute would generate and send again.
+        ' send minute would generate and send again. The timer is stopped meanwhile, so that
+        ' DoEvents does not run its ticks inside this one.
+        Timer1.Enabled = False
         While FormatFS(Now(), "HH:mm") = sSendTime
             Pause(5)
             DoEvents()
         End While
+        Timer1.Enabled = True
 L0:
         On Error Resume Next
         Exit Sub
@@ -157,6 +160,7 @@ L1:
 
         If oRs.EOF Then
             WriteLog("本次作業找不到要上傳的資料")
+            mTxnConn.Close()
             Exit Sub
         End If
         Dim sFile As String
@@ -248,9 +252,12 @@ L1:
         WriteLog("檔案轉出作業完成!")
 L0:
         On Error Resume Next
+        mTxnConn.Close()
         Exit Sub
 L1:
         ErrorSave("fmMain_GenTxnFile", "")
+        ' A file cut short by the error is not left to be uploaded; its rows stay PACK for the next run.
+        If FileExists(sFile) Then File.Delete(sFile)
         Resume L0
         Resume Next
     End Sub
@@ -271,6 +278,7 @@ L1:
         ' An empty UploadDir keeps the login directory.
         If sDir = "" Then sDir = "."
         If Not oFTP.ChDir(sDir) Then
+            oFTP.Close()
             Exit Sub
         End If
         ' Every file in the folder is uploaded. Only successful ones are moved to the log folder,
@@ -290,6 +298,7 @@ L1:
         WriteLog("檔案上傳作業完成!")
 L0:
         On Error Resume Next
+        oFTP.Close()
         Exit Sub
 L1:
         ErrorSave("fmMain_SendFile", "")

@@ -21,6 +21,10 @@ Public Class FitsConnection
         End Get
     End Property
 
+    Public Sub Close()
+        mConn.Close()
+    End Sub
+
     ' Values fill the ? placeholders of psSQL in order.
     Public Function Execute(ByVal psSQL As String, ByVal piOptions As Integer, ByVal ParamArray poValues() As Object) As FitsRS
         Using oCmd As New SqliteCommand(psSQL, mConn)

@@ -169,21 +169,23 @@ Public Class fmMainBakTests
     End Sub
 
     ' A file of the same name already moved to LogPath earlier today is replaced, not left stuck.
+    ' A merchant's file cut short by an error (an amount beyond Int32) is not uploaded.
     <Fact>
     Public Sub Resend_SendsEveryUnsentRowUpToYesterday_UnderYesterdaysDate()
         StartFtp()
         Start()
-        Send(Line("M3", "T6"), Line("M3", "T7"), Line("M3", "T8"))
+        Send(Line("M3", "T6"), Line("M3", "T7"), Line("M3", "T8"), Line("M4", "T9"), "M4,20261214,101010,S1,P1,01,T10,,3000000000,0,0,")
         mDb.Execute("update txndata set OPDate = ? where TxnNo = 'T6'", 0, Format(Now.AddDays(-3), "yyyyMMdd"))
-        mDb.Execute("update txndata set OPDate = ? where TxnNo = 'T7'", 0, Format(Now.AddDays(-2), "yyyyMMdd"))
+        mDb.Execute("update txndata set OPDate = ? where TxnNo in ('T7', 'T9', 'T10')", 0, Format(Now.AddDays(-2), "yyyyMMdd"))
         File.WriteAllText(msDir & "/Uploaded/" & FileName("M3"), "morning")
         mForm.cmdExec.PerformClick()
         mForm.cmdResend.PerformClick()
         Dim sLines() As String = File.ReadAllLines(msDir & "/Uploaded/" & FileName("M3"))
         Assert.Equal({Record("M3", msYesterday, "T6"), Record("M3", msYesterday, "T7"), "T00000002" & Space(339)}, sLines.Skip(1))
         Assert.Equal(sLines, File.ReadAllLines(msDir & "/ftp/" & FileName("M3")))
+        Assert.Equal({FileName("M3")}, Directory.GetFiles(msDir & "/ftp").Select(AddressOf Path.GetFileName))
         Assert.Empty(Directory.GetFiles(msDir & "/Upload"))
-        Assert.Equal({"T6,SEND," & FileName("M3"), "T7,SEND," & FileName("M3"), "T8,,"}, Sent())
+        Assert.Equal({"T6,SEND," & FileName("M3"), "T7,SEND," & FileName("M3"), "T8,,", "T9,PACK,", "T10,PACK,"}, Sent())
         Assert.Contains(Application.OpenForms.Cast(Of Form), Function(f) f.Controls.Count > 0 AndAlso f.Controls(0).Text = "補傳工作完成")
     End Sub
 
