@@ -271,7 +271,6 @@ L1:
         Dim sPWS As String = getIni("FTPPassword")
         If sHost = "" Then Exit Sub
         oFTP = New FitsFTP(sHost, sUser, sPWS, "", "")
-        Dim sMsg As String = ""
 
         If Not oFTP.Open() Then Exit Sub
         Dim sDir As String = getIni("UploadDir")
@@ -311,9 +310,7 @@ L1:
         On Error GoTo L1
         GenTxnFile(CVDate("2000/01/01"))
         SendFile()
-        Dim sMsg As String
-        sMsg = "補傳工作完成"
-        frmMsg.ShowMsg(sMsg, 10, False)
+        frmMsg.ShowMsg("補傳工作完成", 10, False)
 L0:
         On Error Resume Next
         Exit Sub
