@@ -128,15 +128,15 @@ L1:
         Dim sOPDate As String = FormatFS(pdOPDate, "yyyyMMdd")
         Dim sDb As String
         Dim sConnStr As String
-        Dim mTxnConn As FitsConnection
+        Dim oTxnConn As FitsConnection
         sDb = App.Path & "\TELROLOR.mdb"
         If Not FileExists(sDb) Then
             WriteLog(sDb & "不存在")
             Exit Sub
         End If
         sConnStr = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & sDb & ";Persist Security Info=False"
-        mTxnConn = New FitsConnection(sConnStr)
-        If Not mTxnConn.IsOpen Then
+        oTxnConn = New FitsConnection(sConnStr)
+        If Not oTxnConn.IsOpen Then
             WriteLog("無法開啟" & sDb)
             Exit Sub
         End If
@@ -153,14 +153,14 @@ L1:
             sOPDate = FormatFS(Now.AddDays(-1), "yyyyMMdd")
             sSQL = sSQL & " and opdate <= " & QuotStr(sOPDate, False)
         End If
-        mTxnConn.Execute(sSQL, 0)
+        oTxnConn.Execute(sSQL, 0)
         sSQL = "select distinct MerchantID from txndata where sendflag = 'PACK'"
         Dim oRs As FitsRS
-        oRs = mTxnConn.Execute(sSQL, 0)
+        oRs = oTxnConn.Execute(sSQL, 0)
 
         If oRs.EOF Then
             WriteLog("本次作業找不到要上傳的資料")
-            mTxnConn.Close()
+            oTxnConn.Close()
             Exit Sub
         End If
         Dim sFile As String
@@ -190,7 +190,7 @@ L1:
 
             sSQL = "select * from txndata  where sendflag = 'PACK'   and MerchantID = " & QuotStr(sMerchantID, False) & " order by rno "
 
-            oRs2 = mTxnConn.Execute(sSQL, 0)
+            oRs2 = oTxnConn.Execute(sSQL, 0)
             sTData = ""
             iRowCount = 0
             If Not oRs2.EOF Then
@@ -245,14 +245,14 @@ L1:
             sSQL = "update txndata set sendflag = 'SEND' ,  sendDate =  " & QuotStr(FormatFS(Now, "yyyy/MM/dd HH:mm"), False) & _
                    ", sendFile = " & QuotStr(GetFileName(sFile), False) & _
                    " where sendflag = 'PACK'   and MerchantID = " & QuotStr(sMerchantID, False)
-            mTxnConn.Execute(sSQL, 0)
+            oTxnConn.Execute(sSQL, 0)
             oRs.MoveNext()
             WriteLog(GetFileName(sFile) & "已轉出,筆數為:" & iRowCount)
         End While
         WriteLog("檔案轉出作業完成!")
 L0:
         On Error Resume Next
-        mTxnConn.Close()
+        oTxnConn.Close()
         Exit Sub
 L1:
         ErrorSave("fmMain_GenTxnFile", "")
