@@ -1,5 +1,4 @@
 Option Compare Text
-Imports System.Net.Sockets
 
 ''' <summary>
 ''' Takes the transactions that POS clients send over TCP, one a line, and stores them in txndata.
